@@ -104,8 +104,9 @@ Public Class blogDisplay
         Dim strSearchTerm As String
         ' The term is matched in its HTML-encoded form, so typing "<b" searches for "&lt;b".
         strSearchTerm = Server.HtmlEncode(txtSearch.Text)
-        ' A term with ';' or '--' after its first character runs no query.
-        If strSearchTerm.IndexOf(";") > 0 OrElse strSearchTerm.IndexOf("--") > 0 Then
+        ' A term typed with ';' or '--' after its first character runs no query. The typed text is
+        ' checked, as the encoded form of "<b" holds a ';' of its own.
+        If txtSearch.Text.IndexOf(";") > 0 OrElse txtSearch.Text.IndexOf("--") > 0 Then
         Else
             GetEntriesBySearchTerm(strSearchTerm)
         End If
