@@ -1,0 +1,20 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="blogAdd2.aspx.vb" Inherits="wd03.blogAdd2" ValidateRequest="false" %>
+<%@ Register TagPrefix="FTB" Namespace="FreeTextBoxControls" Assembly="FreeTextBox" %>
+<!DOCTYPE html>
+<html>
+<head>
+    <meta charset="utf-8">
+    <title>ブログ追加</title>
+</head>
+<body>
+    <form id="Form1" method="post" runat="server">
+        タイトル: <asp:TextBox id="txtTitle" runat="server" />
+        <asp:RequiredFieldValidator id="RequiredFieldValidator1" runat="server" ControlToValidate="txtTitle" ErrorMessage="タイトルを入力してください！" /><br>
+        内容: <FTB:FreeTextBox id="ftbDescription" runat="server" /><br>
+        カテゴリー: <asp:DropDownList id="dropCategories" runat="server" AutoPostBack="True" DataTextField="CategoryName" DataValueField="CategoryID" />
+        <asp:TextBox id="txtCategoryNames" runat="server" />
+        <asp:RequiredFieldValidator id="RequiredFieldValidator3" runat="server" ControlToValidate="txtCategoryNames" ErrorMessage="カテゴリーを選択してください！" /><br>
+        <asp:Button id="btnSave" runat="server" Text="保存" />
+    </form>
+</body>
+</html>
