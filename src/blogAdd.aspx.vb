@@ -65,8 +65,12 @@ Public Class blogAdd
         'カテゴリーのビューステートをチェック
         'もしすでにカテゴリーのリストがあれば、カテゴリーを追加
         strCategories = ViewState("Categories")
-        ' The first pick is stored with no leading separator. Nothing here removes repeats, so
-        ' picking 3, 5, 3 gives "3;5;3".
+        ' The prompt item and a category already in the list add nothing, so picking 3, 5, 3
+        ' gives "3;5".
+        If strNewCat.Length = 0 OrElse (";" & strCategories & ";").IndexOf(";" & strNewCat & ";") >= 0 Then
+            Exit Sub
+        End If
+        ' The first pick is stored with no leading separator.
         If strCategories Is Nothing Then
             strCategories = strNewCat
             txtCategoryNames.Text = strNewCatName
@@ -86,6 +90,11 @@ Public Class blogAdd
     ''' The IDs come from view state. txtCategoryNames only shows the names and is not read on save.
     ''' </summary>
     Private Sub btnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSave.Click
+        ' The validators are checked again on the server, so a save sent without the browser's
+        ' script and with no title or no category picked stores nothing.
+        If Not IsValid Then
+            Exit Sub
+        End If
         'タイトルの値を取得
         Dim strTitle As String = txtTitle.Text
         'descriptionの値を取得
@@ -226,9 +235,11 @@ Public Class blogAdd
         con.Open()
 
         Dim intRecordsAffected As Integer
-        intRecordsAffected = cmd.ExecuteNonQuery()
-
-        con.Close()
+        Try
+            intRecordsAffected = cmd.ExecuteNonQuery()
+        Finally
+            con.Close()
+        End Try
 
         Return intRecordsAffected
 

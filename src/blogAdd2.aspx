@@ -12,7 +12,7 @@
         <asp:RequiredFieldValidator id="RequiredFieldValidator1" runat="server" ControlToValidate="txtTitle" ErrorMessage="タイトルを入力してください！" /><br>
         内容: <FTB:FreeTextBox id="ftbDescription" runat="server" /><br>
         カテゴリー: <asp:DropDownList id="dropCategories" runat="server" AutoPostBack="True" DataTextField="CategoryName" DataValueField="CategoryID" />
-        <asp:TextBox id="txtCategoryNames" runat="server" />
+        <asp:TextBox id="txtCategoryNames" runat="server" ReadOnly="True" />
         <asp:RequiredFieldValidator id="RequiredFieldValidator3" runat="server" ControlToValidate="txtCategoryNames" ErrorMessage="カテゴリーを選択してください！" /><br>
         <asp:Button id="btnSave" runat="server" Text="保存" />
     </form>

@@ -65,8 +65,11 @@ Public Class blogAdd2
         'カテゴリーのビューステートをチェック
         'もしすでにカテゴリーのリストがあれば、カテゴリーを追加
         strCategories = ViewState("Categories")
-        ' The first pick has no separator in front. Repeats are not filtered, so 3, 5, 3 gives
-        ' "3;5;3".
+        ' The prompt item and a category already in the list add nothing, so 3, 5, 3 gives "3;5".
+        If strNewCat.Length = 0 OrElse (";" & strCategories & ";").IndexOf(";" & strNewCat & ";") >= 0 Then
+            Exit Sub
+        End If
+        ' The first pick has no separator in front.
         If strCategories Is Nothing Then
             strCategories = strNewCat
             txtCategoryNames.Text = strNewCatName
@@ -87,6 +90,11 @@ Public Class blogAdd2
     ''' view state, not from the name box.
     ''' </summary>
     Private Sub btnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSave.Click
+        ' The validators are checked again on the server, so a save sent without the browser's
+        ' script and with no title or no category picked stores nothing.
+        If Not IsValid Then
+            Exit Sub
+        End If
         'タイトルの値を取得
         Dim strTitle As String = txtTitle.Text
         'descriptionの値を取得
@@ -225,9 +233,11 @@ Public Class blogAdd2
         con.Open()
 
         Dim intRecordsAffected As Integer
-        intRecordsAffected = cmd.ExecuteNonQuery()
-
-        con.Close()
+        Try
+            intRecordsAffected = cmd.ExecuteNonQuery()
+        Finally
+            con.Close()
+        End Try
 
         Return intRecordsAffected
 

@@ -3,10 +3,14 @@ Imports Xunit
 ''' <summary>Jobs 8 and 9: blogAdd.aspx and blogAdd2.aspx.</summary>
 Public Class AddTests
 
-    ''' <summary>Picks technology then diary, fills in the post and saves it; returns the page.</summary>
+    ''' <summary>Saves with no category picked, then picks technology, the prompt and diary, fills in the post and saves it; returns the page.</summary>
     Private Shared Function AddThroughPage(ByVal url As String, ByVal descriptionField As String, ByVal title As String, ByVal description As String) As Browser
         Dim page As New Browser(url)
+        ' A save sent with no category picked, as from a browser without script, stores nothing.
+        page.PostBack("txtTitle", title, descriptionField, description, "btnSave", "保存")
         page.PostBack("__EVENTTARGET", "dropCategories", "dropCategories", "2")
+        ' Picking the prompt item again adds nothing.
+        page.PostBack("__EVENTTARGET", "dropCategories", "dropCategories", "")
         page.PostBack("__EVENTTARGET", "dropCategories", "dropCategories", "1")
         Assert.Equal("技術;日記", page.InputValue("txtCategoryNames"))
         page.PostBack("txtTitle", title, descriptionField, description, "btnSave", "保存")
