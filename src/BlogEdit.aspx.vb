@@ -48,8 +48,8 @@ Public Class blogEdit
           Call GetCategoriesForBlogEntry(mintBlogID)
           PopulateCategories(dropCategories)
       Else
-          'post back; ViewStateのからバックログIDを検索する
-          mintBlogID = Integer.Parse(CStr(ViewState("BlogID")))
+          'post back; ViewStateのからバックログIDを検索する（ブログIDなしで開いた場合は0）
+          mintBlogID = CInt(ViewState("BlogID"))
       End If
   End Sub
 
@@ -65,6 +65,10 @@ Public Class blogEdit
 
       'ViewStateを検索しViewStateカテゴリーID一覧表を代入する
       strCatIDList = CStr(ViewState("Categories"))
+      '空白の選択肢と一覧表に既にあるカテゴリーIDは追加しない
+      If strCatID.Length = 0 OrElse (";" & strCatIDList & ";").IndexOf(";" & strCatID & ";") >= 0 Then
+          Exit Sub
+      End If
       If strCatIDList Is Nothing OrElse strCatIDList.Length = 0 Then
           '一覧表に未だカテゴリーIDリストが存在せず
           strCatIDList = strCatID '　初めてのリスト
@@ -230,8 +234,11 @@ Public Class blogEdit
       '実行　値を返す
       Dim intNumChange As Integer
       CN.Open()
-      intNumChange = CMD.ExecuteNonQuery
-      CN.Close()
+      Try
+          intNumChange = CMD.ExecuteNonQuery
+      Finally
+          CN.Close()
+      End Try
 
       Return intNumChange
   End Function
