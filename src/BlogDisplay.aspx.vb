@@ -239,11 +239,11 @@ Public Class blogDisplay
         cnBlog = New OleDbConnection(strConnection)
         cmdSelect = New OleDbCommand(strSQL, cnBlog)
         ' Wrapping the term in % gives a contains-match, so "cat" becomes "%cat%".
-        Dim str As String = String.Format("%{0}%", strSearchTerm)
+        Dim strLikePattern As String = String.Format("%{0}%", strSearchTerm)
         ' Parameters bind by position, so this first value fills the Title placeholder and the
-        ' next Add fills Description, whatever name it carries.
-        cmdSelect.Parameters.Add("@Title", str)
-        cmdSelect.Parameters.Add("@Desctiption", str)
+        ' next Add fills Description.
+        cmdSelect.Parameters.Add("@Title", strLikePattern)
+        cmdSelect.Parameters.Add("@Description", strLikePattern)
 
         cnBlog.Open()
         dlstContent.DataSource = cmdSelect.ExecuteReader()
