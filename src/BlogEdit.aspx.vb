@@ -42,13 +42,13 @@ Public Class blogEdit
 
           '変数mintBlogIDにクエリーストリングパラメターを代入しStringをIntegerに変換
           mintBlogID = Integer.Parse(Request.QueryString("blogid"))
-          '変更がデータベースにアップデートするので、ViewStateにバックログIDを格納する
+          '変更がデータベースにアップデートするので、ViewStateにブログIDを格納する
           ViewState("BlogID") = mintBlogID
           Call GetBlogEntry(mintBlogID)
           Call GetCategoriesForBlogEntry(mintBlogID)
           PopulateCategories(dropCategories)
       Else
-          'post back; ViewStateのからバックログIDを検索する（ブログIDなしで開いた場合は0）
+          'post back; ViewStateからブログIDを検索する（ブログIDなしで開いた場合は0）
           mintBlogID = CInt(ViewState("BlogID"))
       End If
   End Sub
@@ -74,7 +74,7 @@ Public Class blogEdit
           strCatIDList = strCatID '　初めてのリスト
           txtCategoryNames.Text = strCatName
       Else
-          '一覧表が存在　一覧あtりにそのIDを追加
+          '一覧表が存在　一覧にそのIDを追加
           strCatIDList &= ";" & strCatID
           txtCategoryNames.Text &= ";" & strCatName
       End If
@@ -139,7 +139,6 @@ Public Class blogEdit
       Dim CN As System.Data.OleDb.OleDbConnection
       Dim CMD As System.Data.OleDb.OleDbCommand
       Dim strConnection As String
-      Dim objReader As System.Data.OleDb.OleDbDataReader
 
       strConnection = System.Configuration.ConfigurationSettings.AppSettings("conStringBlog")
       CN = New System.Data.OleDb.OleDbConnection(strConnection)
@@ -184,7 +183,7 @@ Public Class blogEdit
           strCategories = String.Empty
       End If
       'SPLITセミコロン
-      strArrayCats = strCategories.Split(CType(";", Char))
+      strArrayCats = strCategories.Split(";"c)
       For i = 0 To strArrayCats.Length - 1
           If strArrayCats(i).Length > 0 Then
               InsertBlogCatLink(intBlogID, Integer.Parse(strArrayCats(i)))
@@ -264,7 +263,7 @@ Public Class blogEdit
 
       Return intNumChange
   End Function
-  Public Function GetBlogByID(ByVal intBlogID As String) As System.Data.OleDb.OleDbDataReader
+  Public Function GetBlogByID(ByVal strBlogID As String) As System.Data.OleDb.OleDbDataReader
       Dim strSQL As String
       strSQL = "SELECT * FROM tblBlog WHERE BlogID=@BlogID"
       Dim CN As System.Data.OleDb.OleDbConnection
@@ -274,14 +273,14 @@ Public Class blogEdit
       CN = New System.Data.OleDb.OleDbConnection(strConnection)
       CMD = New System.Data.OleDb.OleDbCommand(strSQL, CN)
 
-      'IntBlogIDパラメーターをセット
-      CMD.Parameters.Add("@BlogID", intBlogID)
+      'strBlogIDパラメーターをセット
+      CMD.Parameters.Add("@BlogID", strBlogID)
 
       'コマンドを実行
       CN.Open()
       GetBlogByID = CMD.ExecuteReader(System.Data.CommandBehavior.CloseConnection)
   End Function
-  Public Function GetCategoriesByID(ByVal intBlogID As String) As System.Data.OleDb.OleDbDataReader
+  Public Function GetCategoriesByID(ByVal strBlogID As String) As System.Data.OleDb.OleDbDataReader
       Dim strSQL As String
       strSQL = "SELECT l.CategoryID, c.CategoryName "
       strSQL &= "FROM tblCategories As c INNER JOIN tblBlogCatLinks As l "
@@ -295,8 +294,8 @@ Public Class blogEdit
       CN = New System.Data.OleDb.OleDbConnection(strConnection)
       CMD = New System.Data.OleDb.OleDbCommand(strSQL, CN)
 
-      'intBlogIDパラメーターをセット
-      CMD.Parameters.Add("@BlogID", intBlogID)
+      'strBlogIDパラメーターをセット
+      CMD.Parameters.Add("@BlogID", strBlogID)
 
       'コマンドを実行
       CN.Open()
