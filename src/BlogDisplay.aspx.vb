@@ -49,9 +49,9 @@ Public Class blogDisplay
         btnNext.Visible = False
         btnNext2.Visible = False
         If Not IsPostBack Then
-            calBlog.VisibleDate = Date.Today.ToString("D")
-            calBlog.SelectedDate = Date.Today.ToString("D")
-            calBlog.TodaysDate = Date.Today.ToString("D")
+            calBlog.VisibleDate = Date.Today
+            calBlog.SelectedDate = Date.Today
+            calBlog.TodaysDate = Date.Today
             GetCategories()
             ' A permalink wins over categoryid when both are given. A value that is not an integer
             ' makes Integer.Parse throw.
@@ -70,7 +70,6 @@ Public Class blogDisplay
                 lblDisplayStartDate.Text = Date.Today.ToString("D")
                 lblDisplayStartDate.Visible = True
             End If
-        Else
         End If
     End Sub
     Sub Paging_Command(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.CommandEventArgs) Handles btnNext.Command
@@ -330,9 +329,7 @@ Public Class blogDisplay
         Next
         ' With fewer than two entries, a date far outside any shown month is also added.
         If dtbBlog.Rows.Count < 2 Then
-            Dim dtmTemp As DateTime
-            dtmTemp = Convert.ToDateTime("1/1/1")
-            calBlog.SelectedDates.Add(dtmTemp)
+            calBlog.SelectedDates.Add(Convert.ToDateTime("1/1/1"))
         End If
     End Sub
 End Class
