@@ -185,7 +185,7 @@ Public Class blogAdd
         ' the INSERT. Closing first would lose the new ID.
         intBlogID = Integer.Parse(cmd.ExecuteScalar)
 
-        'Close our connectioN
+        'Close our connection
         con.Close()
 
         '1つのストリング内のすべてカテゴリーIDを分離

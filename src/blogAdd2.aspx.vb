@@ -183,7 +183,7 @@ Public Class blogAdd2
         ' INSERT.
         intBlogID = Integer.Parse(cmd.ExecuteScalar)
 
-        'Close our connectioN
+        'Close our connection
         con.Close()
 
         '1つのストリング内のすべてカテゴリーIDを分離
