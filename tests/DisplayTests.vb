@@ -89,7 +89,7 @@ Public Class DisplayTests
 
         page.PostBack("txtSearch", "猫", "btnSearch", "検索")
 
-        ' The second value binds to the Description placeholder by position, whatever its name.
+        ' The second value binds to the Description placeholder by position.
         Assert.Equal("犬の話,猫の話", page.Titles())
         Assert.Equal("検索条件[猫]", page.Label("lblDisplaySearchTerm"))
         Assert.DoesNotContain("id=""btnNext""", page.Html)
